@@ -1,4 +1,4 @@
-using Csc = CSharpShareCode;
+using Csc = FenviVex;
 using FenviVex.Database.Model;
 using System;
 using System.Collections.Generic;

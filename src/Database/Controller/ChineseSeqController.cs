@@ -4,7 +4,6 @@ using FenviVex.Database.Connection;
 using System.Data.SQLite;
 using FenviVex.Database.Model;
 using System.Data.Common;
-using FenviVex.CSharpShareCode;
 
 namespace FenviVex.Database.Controller
 {

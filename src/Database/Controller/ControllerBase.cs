@@ -5,7 +5,6 @@ using System.Data.SQLite;
 using FenviVex.Database.Model;
 using System.Data.Common;
 using System.IO;
-using FenviVex.CSharpShareCode;
 
 namespace FenviVex.Database.Controller
 {
@@ -39,18 +38,18 @@ namespace FenviVex.Database.Controller
         {
             // The default constructor uses the standard install and per-user data folders, so
             // subclasses can read connection strings in their own constructors.
-            SetFolderPath(Go9Folder.GetGoing9InstallDir(), Go9Folder.GetAppDataGoing32Dir());
+            SetFolderPath(Go9.GetGoing9InstallDir(), Go9.GetAppDataGoing32Dir());
         }
         public virtual void SetFolderPath(string appGoing32Folder)
         {
-            SetFolderPath(Go9Folder.GetGoing9InstallDir(), appGoing32Folder);
+            SetFolderPath(Go9.GetGoing9InstallDir(), appGoing32Folder);
         }
         public virtual void SetFolderPath(string installFolder ,string appGoing32Folder)
         {
             // The tsi and imtables databases live under the install folder, while phrase, profile
             // and typing history live in the per-user folder.
-            m_tsiPath = Path.Combine( installFolder, @"Modules\OVIMTobacco\tsi.db");
-            m_imtablePath = Path.Combine( installFolder, @"Modules\OVIMTobacco\imtables.db");
+            m_tsiPath = Path.Combine(installFolder, "Modules", "OVIMTobacco", "tsi.db");
+            m_imtablePath = Path.Combine(installFolder, "Modules", "OVIMTobacco", "imtables.db");
             m_phrasePath = Path.Combine(appGoing32Folder , "phrase.db");            
             m_profilePath = Path.Combine(appGoing32Folder, "profile.db");
             m_searchTypingDataZHPath = Path.Combine(appGoing32Folder, "SearchTypingDataZH.db");

@@ -4,7 +4,6 @@ using System.Data.Common;
 using System.Data.SQLite;
 using FenviVex.Database.Connection;
 using FenviVex.Database.Model;
-using CSharpShareCode;
 
 namespace FenviVex.Database.Controller
 {
@@ -48,9 +47,9 @@ namespace FenviVex.Database.Controller
             if (!CheckIMTableExist("CustomIMTable"))
             {   
                 m_DBAdapter.Command.CommandText = "create table CustomIMTable (imTableName)";
-                // In SQLite a CREATE TABLE reports zero changed rows, so this check returns false
-                // even when the create worked.
-                if (m_DBAdapter.Command.ExecuteNonQuery() == 0)
+                // A CREATE TABLE reports no changed rows, so the schema tells whether it worked.
+                m_DBAdapter.Command.ExecuteNonQuery();
+                if (!CheckIMTableExist("CustomIMTable"))
                 {
                     return false;
                 }

@@ -1,6 +1,6 @@
 using System;
 using System.Collections.Generic;
-using Csc = CSharpShareCode;
+using Csc = FenviVex;
 using FenviVex.Database.Model;
 using FenviVex.Database.Connection;
 using System.Data.Common;

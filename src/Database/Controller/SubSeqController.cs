@@ -4,7 +4,6 @@ using System.Data.Common;
 using System.Data.SQLite;
 using FenviVex.Database.Connection;
 using FenviVex.Database.Model;
-using CSharpShareCode;
 
 namespace FenviVex.Database.Controller
 {

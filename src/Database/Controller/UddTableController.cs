@@ -3,7 +3,7 @@ using System;
 using FenviVex.Database.Connection;
 using FenviVex.Database.Model;
 using System.Data.Common;
-using Csc = CSharpShareCode;
+using Csc = FenviVex;
 using System.Data.SQLite;
 
 namespace FenviVex.Database.Controller

@@ -5,7 +5,6 @@ using System.Data.Common;
 using System.Data.SQLite;
 using FenviVex.Database.Model;
 using FenviVex.Database.Connection;
-using CSharpShareCode;
 
 namespace FenviVex.Database.Controller
 {
