@@ -88,7 +88,7 @@ namespace FenviVex
         {
             // No file check, since "RunDll32" is a bare name found through the search path and
             // File.Exists would reject it.
-            CallExternalApplication("RunDll32", arguments, isWaitForExit, false);
+            CallExternalApplication("RunDll32", arguments, Environment.CurrentDirectory, isWaitForExit, false, false);
         }
 
         /// <summary>

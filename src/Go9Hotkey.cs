@@ -141,10 +141,10 @@ namespace FenviVex
                 {
                     foreach (String strKeyName in reg.GetSubKeyNames())
                     {
-                        // Only layout IDs starting with "E" are scanned; the match is
-                        // case-insensitive on the "Ime File" value, and the last match wins if
-                        // several exist.
-                        if (strKeyName.StartsWith("E")) // E000XXXX 日文、韓文 中文), D--俄文, 0d0d--希伯來文
+                        // Only layout IDs starting with "E" are scanned, in any case (Mono's
+                        // registry gives key names in lower case); the match is case-insensitive
+                        // on the "Ime File" value, and the last match wins if several exist.
+                        if (strKeyName.StartsWith("E", StringComparison.OrdinalIgnoreCase)) // E000XXXX 日文、韓文 中文), D--俄文, 0d0d--希伯來文
                         {
                             using (RegistryKey keyLayout = reg.OpenSubKey(strKeyName))
                             {
