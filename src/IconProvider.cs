@@ -487,7 +487,7 @@ namespace FenviVex
                 // The file name is the StatusBarIconInfo member name. Renaming a member breaks
                 // this lookup and the resource lookup, which uses the same name plus
                 // SKIN_EXT_NAME.
-                FileInfo fInfo = new FileInfo(Path.Combine(go9InstallPath, "Skin\\" + skinName + "\\" + sbIconInfo.ToString() + ".png"));
+                FileInfo fInfo = new FileInfo(Path.Combine(go9InstallPath, "Skin", skinName, sbIconInfo.ToString() + ".png"));
                 if (fInfo.Exists == false)
                 {//Get resource icon                    
                     result = GetStatusBarIconFromResource(sbIconInfo);
@@ -564,7 +564,7 @@ namespace FenviVex
                                 case StatusItem.TTSDoc:
                                 case StatusItem.ShortCode:
                                 case StatusItem.IMEType:
-                                    icon = Bitmap.FromFile(Path.Combine(path, "Skin\\" + skinName + "\\" + IconProvider.GetStatusBarIconFileName(item)));
+                                    icon = Bitmap.FromFile(Path.Combine(path, "Skin", skinName, IconProvider.GetStatusBarIconFileName(item)));
                                     break;
                             }
                             if (icon != null)
@@ -578,7 +578,7 @@ namespace FenviVex
                 drawingCount += 1;
                 // Preference is drawn even when itemList does not contain it.
                 destRec = new Rectangle((drawingCount * 27) + 1, 0, 27, 27);
-                icon = Bitmap.FromFile(Path.Combine(path, "Skin\\" + skinName + "\\" + IconProvider.GetStatusBarIconFileName(IconProvider.StatusItem.Preference)));
+                icon = Bitmap.FromFile(Path.Combine(path, "Skin", skinName, IconProvider.GetStatusBarIconFileName(IconProvider.StatusItem.Preference)));
                 graphics.DrawImage(icon, destRec, srcRec, GraphicsUnit.Pixel);
                 if (isEndButtonExecuted == true)
                 {
@@ -589,7 +589,7 @@ namespace FenviVex
                     // and ends at 292, inside the 324 strip. Anything placed past 324 by duplicate
                     // entries is clipped.
                     destRec = new Rectangle((drawingCount * 27) + 1, 0, 21, 27);
-                    icon = Bitmap.FromFile(Path.Combine(path, "Skin\\" + skinName + "\\" + IconProvider.GetStatusBarIconFileName(IconProvider.StatusItem.EndButton)));
+                    icon = Bitmap.FromFile(Path.Combine(path, "Skin", skinName, IconProvider.GetStatusBarIconFileName(IconProvider.StatusItem.EndButton)));
                     graphics.DrawImage(icon, destRec, srcRec, GraphicsUnit.Pixel);
                 }
                 // Attach statusIcons to background with offset (3,3)
