@@ -62,20 +62,27 @@ int IQHDT_LoadTBL(int handle, const uint16_t *tblFName)
 
 void IQHDT_SetCmpIDToZYin(int handle) { (void)handle; }
 
-/* column 0 gives the symbols back, 1 Hanyu, 2 Tongyong; spaces are dropped. */
+static int isTone(uint16_t c) { return c == 0x02CA || c == 0x02C7 || c == 0x02CB || c == 0x02D9; }
+
+/* The spelling of one symbol in column 1 (Hanyu) or 2 (Tongyong); NULL when it has none. */
+static const char *spell(uint16_t symbol, int column)
+{
+    for (size_t i = 0; i < sizeof table / sizeof table[0]; i++)
+        if (table[i].zhuyin == symbol) return column == 1 ? table[i].hanyu : table[i].tongyong;
+    return NULL;
+}
+
+/* column 0 gives the symbols back; spaces are dropped, tone marks too without withTone. */
 static uint16_t *convert(int handle, const uint16_t *keyin, int withTone, int column)
 {
     size_t n = 0;
     if (!valid(handle)) return NULL;
     uint16_t *out = buffers[handle];
-    for (; keyin && *keyin && n + 4 < BUF_LEN; keyin++) {
-        if (*keyin == ' ') continue;
-        size_t i = 0;
-        while (i < sizeof table / sizeof table[0] && table[i].zhuyin != *keyin) i++;
-        int isTone = i >= sizeof table / sizeof table[0] - 4 && i < sizeof table / sizeof table[0];
-        if (isTone && !withTone) continue;
-        if (column == 0 || i == sizeof table / sizeof table[0]) { out[n++] = *keyin; continue; }
-        for (const char *s = column == 1 ? table[i].hanyu : table[i].tongyong; *s; s++) out[n++] = (uint16_t)*s;
+    for (; keyin && *keyin && n + 1 < BUF_LEN; keyin++) {
+        if (*keyin == ' ' || (isTone(*keyin) && !withTone)) continue;
+        const char *spelled = column == 0 ? NULL : spell(*keyin, column);
+        if (spelled == NULL) { out[n++] = *keyin; continue; }
+        while (*spelled && n + 1 < BUF_LEN) out[n++] = (uint16_t)*spelled++;
     }
     out[n] = 0;
     return out;
