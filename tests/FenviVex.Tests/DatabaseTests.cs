@@ -61,7 +61,8 @@ public class DatabaseTests
     [Fact]
     public void IMTableIsListedFilledExtendedAndDropped()
     {
-        using (var im = new IMTableController(NewDb()))
+        string db = NewDb();
+        using (var im = new IMTableController(db))
         {
             Assert.True(im.CreateNewIMTable("cj"));
             Assert.True(im.CheckIMTableExist("cj"));
@@ -74,8 +75,11 @@ public class DatabaseTests
             Assert.Equal("_property_name", column);
             Assert.Equal("_key_name", im.MakeKeyColData("name"));
             Assert.False(im.CheckIMTableColumnsExist("cj", column));
-            im.AddColumn("cj", column, "TEXT");
+            // On a connection that has changed no rows yet, too.
+            using (var fresh = new IMTableController(db))
+                Assert.True(fresh.AddColumn("cj", column, "TEXT"));
             Assert.True(im.CheckIMTableColumnsExist("cj", column));
+            Assert.False(im.AddColumn("cj", column, "TEXT"));
 
             Assert.True(im.DropNewIMTable("cj"));
             Assert.False(im.CheckIMTableExist("cj"));

@@ -119,9 +119,9 @@ namespace FenviVex.Database.Connection
                 
                 Command.CommandText = "ALTER TABLE "+ QuoteIdentifier(tableName) +" ADD " + QuoteIdentifier(columns) + " " + dataType;
                 // Any exception, such as a duplicate column, makes this return false rather than
-                // throw.
-                if (Command.ExecuteNonQuery() > 0)
-                    return true;
+                // throw. ALTER TABLE reports no changed rows, so the schema tells whether it worked.
+                Command.ExecuteNonQuery();
+                return CheckColumnsExist(tableName, columns);
             }
             catch (System.Exception)
             {
