@@ -1,6 +1,6 @@
 /* Stand-in for IQHDT_DLL.dll, the native phonetic engine behind IQHDT_API (src/IQHDT_API.vb).
- * It is not the engine: it only gives back the Zhuyin symbols it is handed, without spaces, or
- * spells them symbol by symbol in Tongyong or Hanyu pinyin, tones as digits. Only the calls that
+ * It is not the engine: it gives back the Zhuyin symbols it is handed, or spells each Zhuyin
+ * syllable as a whole in Hanyu or Tongyong pinyin, tones as digits. Only the calls that
  * CharToMapCode makes are here. Strings are UTF-16, as CharSet.Unicode passes them. */
 #include <stdio.h>
 #include <stdint.h>
@@ -12,19 +12,32 @@
 static int used[MAX_HANDLES + 1];
 static uint16_t buffers[MAX_HANDLES + 1][BUF_LEN];
 
-/* Zhuyin symbol, Hanyu pinyin, Tongyong pinyin; a tone mark maps to its digit in both. */
-static const struct { uint16_t zhuyin; const char *hanyu, *tongyong; } table[] = {
-    {0x3105, "b", "b"}, {0x3106, "p", "p"}, {0x3107, "m", "m"}, {0x3108, "f", "f"},
-    {0x3109, "d", "d"}, {0x310A, "t", "t"}, {0x310B, "n", "n"}, {0x310C, "l", "l"},
-    {0x310D, "g", "g"}, {0x310E, "k", "k"}, {0x310F, "h", "h"}, {0x3110, "j", "j"},
-    {0x3111, "q", "c"}, {0x3112, "x", "s"}, {0x3113, "zh", "jh"}, {0x3114, "ch", "ch"},
-    {0x3115, "sh", "sh"}, {0x3116, "r", "r"}, {0x3117, "z", "z"}, {0x3118, "c", "c"},
-    {0x3119, "s", "s"}, {0x311A, "a", "a"}, {0x311B, "o", "o"}, {0x311C, "e", "e"},
-    {0x311D, "e", "e"}, {0x311E, "ai", "ai"}, {0x311F, "ei", "ei"}, {0x3120, "ao", "ao"},
-    {0x3121, "ou", "ou"}, {0x3122, "an", "an"}, {0x3123, "en", "en"}, {0x3124, "ang", "ang"},
-    {0x3125, "eng", "eng"}, {0x3126, "er", "er"}, {0x3127, "i", "i"}, {0x3128, "u", "u"},
-    {0x3129, "v", "yu"}, {0x02CA, "2", "2"}, {0x02C7, "3", "3"}, {0x02CB, "4", "4"},
-    {0x02D9, "5", "5"},
+/* The initials ㄅ to ㄙ (U+3105 to U+3119) in order: Hanyu, then Tongyong pinyin. */
+static const char *initials[2][21] = {
+    {"b", "p", "m", "f", "d", "t", "n", "l", "g", "k", "h", "j", "q", "x", "zh", "ch", "sh", "r", "z", "c", "s"},
+    {"b", "p", "m", "f", "d", "t", "n", "l", "g", "k", "h", "j", "c", "s", "jh", "ch", "sh", "r", "z", "c", "s"},
+};
+
+/* A medial and final, or either alone, spelled in Hanyu after an initial and alone, then in
+ * Tongyong after an initial and alone; a missing spelling is the first. A pair comes before its
+ * first symbol alone, so the first match is the longest. Spellings are Latin-1 (\xea ê, \xfc ü). */
+static const struct { uint16_t symbols[2]; const char *spelling[4]; } rimes[] = {
+    {{0x311A}, {"a"}}, {{0x311B}, {"o"}}, {{0x311C}, {"e"}}, {{0x311D}, {"\xea", "\xea", "e", "e"}},
+    {{0x311E}, {"ai"}}, {{0x311F}, {"ei"}}, {{0x3120}, {"ao"}}, {{0x3121}, {"ou"}},
+    {{0x3122}, {"an"}}, {{0x3123}, {"en"}}, {{0x3124}, {"ang"}}, {{0x3125}, {"eng"}}, {{0x3126}, {"er"}},
+    {{0x3127, 0x311A}, {"ia", "ya", "ia", "ya"}}, {{0x3127, 0x311D}, {"ie", "ye", "ie", "ye"}},
+    {{0x3127, 0x3120}, {"iao", "yao", "iao", "yao"}}, {{0x3127, 0x3121}, {"iu", "you", "iou", "you"}},
+    {{0x3127, 0x3122}, {"ian", "yan", "ian", "yan"}}, {{0x3127, 0x3123}, {"in", "yin", "in", "yin"}},
+    {{0x3127, 0x3124}, {"iang", "yang", "iang", "yang"}}, {{0x3127, 0x3125}, {"ing", "ying", "ing", "ying"}},
+    {{0x3127}, {"i", "yi", "i", "yi"}},
+    {{0x3128, 0x311A}, {"ua", "wa", "ua", "wa"}}, {{0x3128, 0x311B}, {"uo", "wo", "uo", "wo"}},
+    {{0x3128, 0x311E}, {"uai", "wai", "uai", "wai"}}, {{0x3128, 0x311F}, {"ui", "wei", "uei", "wei"}},
+    {{0x3128, 0x3122}, {"uan", "wan", "uan", "wan"}}, {{0x3128, 0x3123}, {"un", "wen", "un", "wun"}},
+    {{0x3128, 0x3124}, {"uang", "wang", "uang", "wang"}}, {{0x3128, 0x3125}, {"ong", "weng", "ong", "wong"}},
+    {{0x3128}, {"u", "wu", "u", "wu"}},
+    {{0x3129, 0x311D}, {"\xfc" "e", "yue", "yue", "yue"}}, {{0x3129, 0x3122}, {"\xfc" "an", "yuan", "yuan", "yuan"}},
+    {{0x3129, 0x3123}, {"\xfc" "n", "yun", "yun", "yun"}}, {{0x3129, 0x3125}, {"iong", "yong", "yong", "yong"}},
+    {{0x3129}, {"\xfc", "yu", "yu", "yu"}},
 };
 
 static int valid(int handle) { return handle > 0 && handle <= MAX_HANDLES && used[handle]; }
@@ -62,27 +75,48 @@ int IQHDT_LoadTBL(int handle, const uint16_t *tblFName)
 
 void IQHDT_SetCmpIDToZYin(int handle) { (void)handle; }
 
-static int isTone(uint16_t c) { return c == 0x02CA || c == 0x02C7 || c == 0x02CB || c == 0x02D9; }
+/* The digit of a tone mark (ˊ 2, ˇ 3, ˋ 4, ˙ 5); 0 for any other character. */
+static int tone(uint16_t c) { return c == 0x02CA ? 2 : c == 0x02C7 ? 3 : c == 0x02CB ? 4 : c == 0x02D9 ? 5 : 0; }
 
-/* The spelling of one symbol in column 1 (Hanyu) or 2 (Tongyong); NULL when it has none. */
-static const char *spell(uint16_t symbol, int column)
+/* Appends a Latin-1 spelling, ü written as umlaut; gives the new length. */
+static size_t put(uint16_t *out, size_t n, const char *s, uint16_t umlaut)
 {
-    for (size_t i = 0; i < sizeof table / sizeof table[0]; i++)
-        if (table[i].zhuyin == symbol) return column == 1 ? table[i].hanyu : table[i].tongyong;
-    return NULL;
+    for (; *s && n + 1 < BUF_LEN; s++) out[n++] = *s == '\xfc' ? umlaut : (unsigned char)*s;
+    return n;
 }
 
-/* column 0 gives the symbols back; spaces are dropped, tone marks too without withTone. */
+/* column 0 gives the symbols back, tone marks only withTone. Columns 1 (Hanyu) and 2 (Tongyong)
+ * spell each syllable (initial, medial, final, tone mark, each optional) as a whole, withTone its
+ * tone as a digit (1 with no mark); every other character comes back as it is. Hanyu writes ü
+ * as u after ㄐㄑㄒ and v after ㄋㄌ; Tongyong spells ㄈㄥ fong. */
 static uint16_t *convert(int handle, const uint16_t *keyin, int withTone, int column)
 {
     size_t n = 0;
     if (!valid(handle)) return NULL;
     uint16_t *out = buffers[handle];
-    for (; keyin && *keyin && n + 1 < BUF_LEN; keyin++) {
-        if (*keyin == ' ' || (isTone(*keyin) && !withTone)) continue;
-        const char *spelled = column == 0 ? NULL : spell(*keyin, column);
-        if (spelled == NULL) { out[n++] = *keyin; continue; }
-        while (*spelled && n + 1 < BUF_LEN) out[n++] = (uint16_t)*spelled++;
+    while (keyin && *keyin && n + 1 < BUF_LEN) {
+        if (column == 0) {
+            if (withTone || !tone(*keyin)) out[n++] = *keyin;
+            keyin++;
+            continue;
+        }
+        uint16_t initial = *keyin >= 0x3105 && *keyin <= 0x3119 ? *keyin++ : 0;
+        size_t r = 0;
+        while (r < sizeof rimes / sizeof rimes[0] && !(*keyin == rimes[r].symbols[0]
+               && (!rimes[r].symbols[1] || keyin[1] == rimes[r].symbols[1]))) r++;
+        int found = r < sizeof rimes / sizeof rimes[0];
+        if (!initial && !found) { out[n++] = *keyin++; continue; }
+        if (initial) n = put(out, n, initials[column - 1][initial - 0x3105], 0xFC);
+        if (found) {
+            const char *spelling = rimes[r].spelling[(column - 1) * 2 + !initial];
+            if (spelling == NULL) spelling = rimes[r].spelling[0];
+            if (column == 2 && initial == 0x3108 && rimes[r].symbols[0] == 0x3125) spelling = "ong";
+            uint16_t umlaut = initial >= 0x3110 && initial <= 0x3112 ? 'u' : initial == 0x310B || initial == 0x310C ? 'v' : 0xFC;
+            n = put(out, n, spelling, umlaut);
+            keyin += rimes[r].symbols[1] ? 2 : 1;
+        } else if (initial >= 0x3113) n = put(out, n, column == 1 ? "i" : "ih", 0xFC);
+        int digit = tone(*keyin) ? tone(*keyin++) : 1;
+        if (withTone && n + 1 < BUF_LEN) out[n++] = '0' + digit;
     }
     out[n] = 0;
     return out;

@@ -26,9 +26,9 @@ Public Class CharToMapCodeTests
     Public Sub GetMapCodeGivesEachReadingOnceInEveryCode()
         Dim dbPath As String = NewImDb()
         Using mapCode As New CharToMapCode()
-            Assert.Equal("ㄓㄨㄥˋㄔㄨㄥˊ", mapCode.GetMapCode("重", CharMapCodeType.Zhuyin, dbPath))
-            Assert.Equal("jhueng4chueng2", mapCode.GetMapCode("重", CharMapCodeType.PinYin_Ton, dbPath))
-            Assert.Equal("zhueng4chueng2", mapCode.GetMapCode("重", CharMapCodeType.PinYin_Han, dbPath))
+            Assert.Equal("ㄓㄨㄥˋ ㄔㄨㄥˊ ", mapCode.GetMapCode("重", CharMapCodeType.Zhuyin, dbPath))
+            Assert.Equal("jhong4 chong2 ", mapCode.GetMapCode("重", CharMapCodeType.PinYin_Ton, dbPath))
+            Assert.Equal("zhong4 chong2 ", mapCode.GetMapCode("重", CharMapCodeType.PinYin_Han, dbPath))
             Assert.Equal("日月 ", mapCode.GetMapCode("明", CharMapCodeType.ChangJie, dbPath))
         End Using
     End Sub
