@@ -62,11 +62,14 @@ public class DatabaseTests
     public void IMTableIsListedFilledExtendedAndDropped()
     {
         string db = NewDb();
+        SQLiteConnection connection;
+        // A name with a space, too.
         using (var im = new IMTableController(db))
         {
-            Assert.True(im.CreateNewIMTable("cj"));
-            Assert.True(im.CheckIMTableExist("cj"));
-            Assert.True(im.TryToChangeTable("cj"));
+            connection = (SQLiteConnection)im.GetConnection();
+            Assert.True(im.CreateNewIMTable("my cj"));
+            Assert.True(im.CheckIMTableExist("my cj"));
+            Assert.True(im.TryToChangeTable("my cj"));
             Assert.True(im.Insert(new List<IMTableBase> { new IMTableBase("a", "日", 0), new IMTableBase("b", "月", 1) }));
             Assert.True(im.Insert(new IMTableBase("c", "金", 2)));
             Assert.Equal(new[] { "a日0", "b月1", "c金2" }, im.Select().Select(r => r.key + r.value + r.ord));
@@ -74,19 +77,21 @@ public class DatabaseTests
             string column = im.MakePropertyColData("name");
             Assert.Equal("_property_name", column);
             Assert.Equal("_key_name", im.MakeKeyColData("name"));
-            Assert.False(im.CheckIMTableColumnsExist("cj", column));
+            Assert.False(im.CheckIMTableColumnsExist("my cj", column));
             // On a connection that has changed no rows yet, too.
             using (var fresh = new IMTableController(db))
-                Assert.True(fresh.AddColumn("cj", column, "TEXT"));
-            Assert.True(im.CheckIMTableColumnsExist("cj", column));
-            Assert.False(im.AddColumn("cj", column, "TEXT"));
+                Assert.True(fresh.AddColumn("my cj", column, "TEXT"));
+            Assert.True(im.CheckIMTableColumnsExist("my cj", column));
+            Assert.False(im.AddColumn("my cj", column, "TEXT"));
 
-            Assert.True(im.DropNewIMTable("cj"));
-            Assert.False(im.CheckIMTableExist("cj"));
-            Assert.False(im.TryToChangeTable("cj"));
+            Assert.True(im.DropNewIMTable("my cj"));
+            Assert.False(im.CheckIMTableExist("my cj"));
+            Assert.False(im.TryToChangeTable("my cj"));
             // Its tablelist row went with it.
-            Assert.False(im.DropNewIMTable("cj"));
+            Assert.False(im.DropNewIMTable("my cj"));
         }
+        // Disposing the controller released its connection.
+        Assert.Throws<ObjectDisposedException>(() => connection.State);
     }
 
     [Fact]
@@ -96,8 +101,8 @@ public class DatabaseTests
         using (var im = new IMTableController(db))
         {
             im.CreateNewIMTable("mine");
-            im.CreateNewIMTable("yours");
         }
+        // "yours" has no table yet.
         using (var custom = new CustomIMController(db))
         {
             Assert.True(custom.WriterCustomTable("mine"));

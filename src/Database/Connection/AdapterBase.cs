@@ -122,8 +122,7 @@ namespace FenviVex.Database.Connection
             // busy while open.
             CloseReader();
             CancelCommand();
-            // This test runs after CancelCommand has set the command to null.
-            if(m_command!=null)
+            if(m_connection!=null)
             {
                 if(m_connection.State==System.Data.ConnectionState.Open)
                     m_connection.Close();

@@ -68,6 +68,7 @@ namespace FenviVex.Database.Controller
             catch (Exception ex)
             {
                 Csc.FileLogController.WriteToErrLog("AcronymController Select", ex);
+                m_DBAdapter.CloseReader();
             }
 
             return models;

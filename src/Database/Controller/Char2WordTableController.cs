@@ -136,7 +136,7 @@ namespace FenviVex.Database.Controller
             }
 
             //SQL insert statement
-            m_DBAdapter.Command.CommandText = "INSERT INTO " + m_DBAdapter.CurrentTableName + "(characters, wordId, logProb, backOff) VALUES (@characters, @wordId, @logProb, @backOff)";
+            m_DBAdapter.Command.CommandText = "INSERT INTO " + QuoteIdentifier(m_DBAdapter.CurrentTableName) + "(characters, wordId, logProb, backOff) VALUES (@characters, @wordId, @logProb, @backOff)";
             m_DBAdapter.Command.Parameters.Clear();
             m_DBAdapter.Command.Parameters.AddWithValue("@characters", model.characters);
             m_DBAdapter.Command.Parameters.AddWithValue("@wordId", model.wordId);
@@ -187,7 +187,7 @@ namespace FenviVex.Database.Controller
             }
 
             //SQL select statement
-            m_DBAdapter.Command.CommandText = "SELECT * FROM " + m_DBAdapter.CurrentTableName;
+            m_DBAdapter.Command.CommandText = "SELECT * FROM " + QuoteIdentifier(m_DBAdapter.CurrentTableName);
 
             try
             {
@@ -199,6 +199,7 @@ namespace FenviVex.Database.Controller
             catch (Exception ex)
             {
                 FileLogController.WriteToErrLog("IMTableController Select", ex);
+                m_DBAdapter.CloseReader();
             }
             return custom2WordResultList;
         }

@@ -87,6 +87,7 @@ namespace FenviVex.Database.Controller
             catch (System.Exception ex)
             {
                 FileLogController.WriteToErrLog("ChasewC2WMappingTableController Select", ex);
+                m_DBAdapter.CloseReader();
             }
             return tempList;
         }
@@ -178,7 +179,7 @@ namespace FenviVex.Database.Controller
             return false;
         }
 
-        public bool DeleteAll()
+        public override bool DeleteAll()
         {
             if (m_DBAdapter.isTableNotExist)
                 return false;

@@ -54,6 +54,7 @@ namespace FenviVex.Database.Controller
             catch (System.Exception ex)
             {
                 FileLogController.WriteToErrLog("ChineseSeqController Select", ex);
+                m_DBAdapter.CloseReader();
             }
             return tempList;
         }

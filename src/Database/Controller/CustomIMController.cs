@@ -63,9 +63,8 @@ namespace FenviVex.Database.Controller
             {
                 return false;
             }
-            // Afterwards the adapter's existence flag follows the table named by the caller, not
-            // CustomIMTable.
-            m_DBAdapter.SetTableStatusExistOrNot(tableName);
+            // Select and Delete now see CustomIMTable, which may have been created above.
+            m_DBAdapter.SetTableStatusExistOrNot("CustomIMTable");
             return true;
         }
 
@@ -93,6 +92,7 @@ namespace FenviVex.Database.Controller
              catch (Exception ex)
              {
                 FileLogController.WriteToErrLog("CustomIMController Select", ex);
+                m_DBAdapter.CloseReader();
              }
              return custom2WordResultList;
          }

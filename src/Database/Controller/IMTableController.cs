@@ -179,7 +179,7 @@ namespace FenviVex.Database.Controller
             }
 
             //SQL select statement
-            m_DBAdapter.Command.CommandText = "Select * from " + m_DBAdapter.CurrentTableName;
+            m_DBAdapter.Command.CommandText = "Select * from " + QuoteIdentifier(m_DBAdapter.CurrentTableName);
 
             try
             {
@@ -191,6 +191,7 @@ namespace FenviVex.Database.Controller
             catch (Exception ex)
             {
                 FileLogController.WriteToErrLog("IMTableController Select", ex);
+                m_DBAdapter.CloseReader();
             }
             return custom2WordResultList;
         }
@@ -204,7 +205,7 @@ namespace FenviVex.Database.Controller
             }
 
             //SQL insert statement
-            m_DBAdapter.Command.CommandText = "INSERT INTO " + m_DBAdapter.CurrentTableName + "(key, value, ord) VALUES (@key, @value, @ord)";
+            m_DBAdapter.Command.CommandText = "INSERT INTO " + QuoteIdentifier(m_DBAdapter.CurrentTableName) + "(key, value, ord) VALUES (@key, @value, @ord)";
             m_DBAdapter.Command.Parameters.Clear();
             m_DBAdapter.Command.Parameters.AddWithValue("@key", model.key);
             m_DBAdapter.Command.Parameters.AddWithValue("@value", model.value);

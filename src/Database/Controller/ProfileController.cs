@@ -36,11 +36,13 @@ namespace FenviVex.Database.Controller
 
         /// <summary>
         /// Rebuilds the adapter after the base changes the folder, because the connection string
-        /// depends on that path; the old adapter is replaced without being disposed.
+        /// depends on that path; the old adapter and its connection are disposed first.
         /// </summary>
         public override void SetFolderPath(string appGoing32Folder)
         {
             base.SetFolderPath(appGoing32Folder);
+            if (m_DBAdapter != null)
+                m_DBAdapter.Dispose();
             initialize(ProfileConnectString);
         }
 
@@ -83,6 +85,7 @@ namespace FenviVex.Database.Controller
             catch (Exception ex)
             {
                 Csc.FileLogController.WriteToErrLog("profileController Select", ex);
+                m_DBAdapter.CloseReader();
             }
 
             return models;
@@ -117,6 +120,7 @@ namespace FenviVex.Database.Controller
             catch (Exception ex)
             {
                 Csc.FileLogController.WriteToErrLog("profileController SelectTemporaryVoc", ex);
+                m_DBAdapter.CloseReader();
             }
 
             return models;
@@ -179,6 +183,7 @@ namespace FenviVex.Database.Controller
             catch (Exception ex)
             {
                 Csc.FileLogController.WriteToErrLog("profileController Select", ex);
+                m_DBAdapter.CloseReader();
             }
 
             return models;

@@ -75,6 +75,7 @@ namespace FenviVex.Database.Controller
             catch (Exception ex)
             {
                 FileLogController.WriteToErrLog("SubSeqController Select", ex);
+                m_DBAdapter.CloseReader();
             }
             return subSeqList;
         }

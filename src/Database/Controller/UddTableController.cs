@@ -120,6 +120,7 @@ namespace FenviVex.Database.Controller
             catch (Exception ex)
             {
                 Csc.FileLogController.WriteToErrLog("uddTableController Select", ex);
+                m_DBAdapter.CloseReader();
             }
 
             return models;
@@ -220,6 +221,7 @@ namespace FenviVex.Database.Controller
             catch (Exception ex)
             {
                 Csc.FileLogController.WriteToErrLog("uddTableController Select", ex);
+                m_DBAdapter.CloseReader();
             }
 
             return models;

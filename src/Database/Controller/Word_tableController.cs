@@ -60,6 +60,7 @@ namespace FenviVex.Database.Controller
             catch (Exception ex)
             {
                 FileLogController.WriteToErrLog("Word_tableController Select", ex);
+                m_DBAdapter.CloseReader();
             }
             // Returns an empty list when the table is missing or the query fails; failures are
             // only logged.
