@@ -8,7 +8,7 @@ namespace FenviVex
 {
     public class Go9Hotkey
     {
-        private static UInt32 KLF_ACTIVATE;
+        private static UInt32 KLF_ACTIVATE = 0x00000001;
         [DllImport("user32", SetLastError = false)]
         private static extern UInt32 ActivateKeyboardLayout(UInt32 hkl, UInt32 Flags);
         [DllImport("user32", SetLastError = false)]
@@ -48,7 +48,7 @@ namespace FenviVex
             bool blSettinged = false;
 
             bool blIME_going9_Installed = false;
-            Hashtable htPeloadKL = new Hashtable();
+            SortedList htPeloadKL = new SortedList();
             Hashtable htPeloadKLNew = new Hashtable();
             bool blFirstStart = true;
             int nPreloadOrderID = 0;
@@ -63,11 +63,11 @@ namespace FenviVex
 
                 using (RegistryKey reg = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Keyboard Layout\\Preload"))
                 {
-                    // A Hashtable does not keep insertion or numeric order, so "first" below is
-                    // whichever entry enumeration yields first, not necessarily value "1".
+                    // Entries are kept in numeric order of their value names, so "first" below is
+                    // the lowest number, normally value "1"; every name must parse as an integer.
                     foreach (String strKeyName in reg.GetValueNames())
                     {
-                        htPeloadKL.Add(strKeyName, reg.GetValue(strKeyName));
+                        htPeloadKL.Add(Convert.ToInt32(strKeyName), reg.GetValue(strKeyName));
                     }
                     foreach (DictionaryEntry kl in htPeloadKL)
                     {
@@ -79,9 +79,8 @@ namespace FenviVex
                             }
                             else
                             {
-                                // The first value name must parse as an integer, or Convert
-                                // throws. Example: first key "1" keeps slot 1 and the IME goes
-                                // into slot 2.
+                                // Example: first key "1" keeps slot 1 and the IME goes into
+                                // slot 2.
                                 nPreloadOrderID = Convert.ToInt32(kl.Key);
                                 htPeloadKLNew.Add(kl.Key, kl.Value);
                                 nPreloadOrderID++;
@@ -94,9 +93,9 @@ namespace FenviVex
                             // Later entries are renumbered consecutively after the IME's slot; any
                             // existing copy of the IME is dropped, so it appears once in the
                             // result.
-                            nPreloadOrderID++;
                             if (kl.Value.ToString() != imeKL)
                             {
+                                nPreloadOrderID++;
                                 htPeloadKLNew.Add(nPreloadOrderID.ToString(), kl.Value);
                             }
                         }
@@ -107,7 +106,7 @@ namespace FenviVex
                 using (RegistryKey reg2 = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Keyboard Layout",true))
                 {
                     reg2.DeleteSubKeyTree("Preload");
-                    reg2.CreateSubKey("Preload");
+                    reg2.CreateSubKey("Preload").Close();
                 }
                 using (RegistryKey reg3 = Microsoft.Win32.Registry.CurrentUser.OpenSubKey("Keyboard Layout\\Preload", true))
                 {
@@ -148,9 +147,8 @@ namespace FenviVex
                         {
                             using (RegistryKey keyLayout = reg.OpenSubKey(strKeyName))
                             {
-                                // A subkey without "Ime File" makes GetValue return null and
-                                // ToString throws, which is rethrown to the caller.
-                                if (keyLayout.GetValue("Ime File").ToString().ToUpperInvariant().Equals(strImeName.ToUpper()))
+                                // A subkey without "Ime File" reads as "" and does not match.
+                                if (Convert.ToString(keyLayout.GetValue("Ime File")).ToUpperInvariant().Equals(strImeName.ToUpper()))
                                 {
 
                                     imeKL = strKeyName;
@@ -250,17 +248,17 @@ namespace FenviVex
                         }
                         if (blShit0Settinged == false)
                         {
-                            // Example: last ID "00000104" gives 104 + 1 and the name "00000105";
-                            // the fixed "00000" prefix only yields eight characters for
-                            // three-digit numbers.
-                            KeyID = "00000" + System.Convert.ToString(System.Convert.ToInt32(KeyID) + 1);
-                            reg.CreateSubKey(KeyID);
-                            // This key is never disposed.
+                            // The ID is hex. Example: last ID "00000109" gives 0x109 + 1 and the
+                            // name "0000010A"; the fixed "00000" prefix only yields eight
+                            // characters for three-digit numbers.
+                            KeyID = "00000" + System.Convert.ToString(System.Convert.ToInt32(KeyID, 16) + 1, 16).ToUpperInvariant();
+                            reg.CreateSubKey(KeyID).Close();
                             RegistryKey key = reg.OpenSubKey(KeyID, true);
                             key.SetValue("Key Modifiers", HexTo4BytesArray(hotKeyModifiers));
                             key.SetValue("Virtual Key", HexTo4BytesArray(hotVirtualKey));
                             key.SetValue("Target IME", imeKLBackward);
                             LoadKeyboardLayout(imeKL, KLF_ACTIVATE);
+                            key.Close();
                             blHotKeySettinged = true;
                         }
                     }
@@ -413,13 +411,14 @@ namespace FenviVex
                         }//foreach reg.GetSubKeyNames()
                         if (blShit0Settinged == false)
                         {
-                            KeyID = "00000" + System.Convert.ToString(System.Convert.ToInt32(KeyID) + 1);
-                            reg.CreateSubKey(KeyID);
+                            KeyID = "00000" + System.Convert.ToString(System.Convert.ToInt32(KeyID, 16) + 1, 16).ToUpperInvariant();
+                            reg.CreateSubKey(KeyID).Close();
                             RegistryKey key = reg.OpenSubKey(KeyID, true);
                             key.SetValue("Key Modifiers", HexTo4BytesArray(hotKeyModifiers));
                             key.SetValue("Virtual Key", HexTo4BytesArray(hotVirtualKey));
                             key.SetValue("Target IME", imeKLBackward);
                             LoadKeyboardLayout(imeKL, KLF_ACTIVATE);
+                            key.Close();
                             blHotKeySettinged = true;
                         }//if blShit0Settinged
                     }//if reg !=null

@@ -432,9 +432,9 @@ namespace FenviVex
                 {
                     if (int.TryParse(item, out index))
                     {
-                        // With eleven names in StatusItem (Logo to EndButton plus Undefined), the
-                        // upper bound is 10, not 99, so "99" triggers a reset.
-                        if (index > (Enum.GetNames(typeof(StatusItem)).Length - 1) || index < 0)
+                        // The upper bound is EndButton (9), so "10" and "99" (Undefined) trigger a
+                        // reset.
+                        if (index > (int)StatusItem.EndButton || index < 0)
                         {
                             isReset = true;
                             break;
@@ -564,6 +564,7 @@ namespace FenviVex
                                 case StatusItem.TTSDoc:
                                 case StatusItem.ShortCode:
                                 case StatusItem.IMEType:
+                                    if (icon != null) icon.Dispose();
                                     icon = Bitmap.FromFile(Path.Combine(path, "Skin", skinName, IconProvider.GetStatusBarIconFileName(item)));
                                     break;
                             }
@@ -578,6 +579,7 @@ namespace FenviVex
                 drawingCount += 1;
                 // Preference is drawn even when itemList does not contain it.
                 destRec = new Rectangle((drawingCount * 27) + 1, 0, 27, 27);
+                if (icon != null) icon.Dispose();
                 icon = Bitmap.FromFile(Path.Combine(path, "Skin", skinName, IconProvider.GetStatusBarIconFileName(IconProvider.StatusItem.Preference)));
                 graphics.DrawImage(icon, destRec, srcRec, GraphicsUnit.Pixel);
                 if (isEndButtonExecuted == true)
@@ -589,13 +591,18 @@ namespace FenviVex
                     // and ends at 292, inside the 324 strip. Anything placed past 324 by duplicate
                     // entries is clipped.
                     destRec = new Rectangle((drawingCount * 27) + 1, 0, 21, 27);
+                    icon.Dispose();
                     icon = Bitmap.FromFile(Path.Combine(path, "Skin", skinName, IconProvider.GetStatusBarIconFileName(IconProvider.StatusItem.EndButton)));
                     graphics.DrawImage(icon, destRec, srcRec, GraphicsUnit.Pixel);
                 }
                 // Attach statusIcons to background with offset (3,3)
+                graphics.Dispose();
+                icon.Dispose();
                 graphics = Graphics.FromImage(statusBarImage);
                 // The strip sits 3 pixels in from the top-left corner of the canvas.
                 graphics.DrawImage(statusIcons, 3, 3);
+                graphics.Dispose();
+                statusIcons.Dispose();
             }
             catch
             {
