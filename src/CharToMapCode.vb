@@ -112,21 +112,26 @@ Public Class CharToMapCode
 		End Select
 		cmd.Parameters.AddWithValue("@value", word)
 
-		reader = cmd.ExecuteReader()
-		If reader.HasRows Then
-			Do While reader.Read()
-				If cmcType = CharMapCodeType.ChangJie Then
-					' Keys are space-joined here, but KeyStrokesMapCode drops spaces, so the
-					' radicals of several codes run together.
-					sbCJ &= reader.GetString(0) & " "
-				Else
-					'注音, 拼音
-					listKeyStrokes.Add(reader.GetString(0))
-				End If
-			Loop
-		End If
-
-		conn.Close()
+		' A database without the table, or any other failed read, gives the data source error.
+		Try
+			reader = cmd.ExecuteReader()
+			If reader.HasRows Then
+				Do While reader.Read()
+					If cmcType = CharMapCodeType.ChangJie Then
+						' Keys are space-joined here, but KeyStrokesMapCode drops spaces, so the
+						' radicals of several codes run together.
+						sbCJ &= reader.GetString(0) & " "
+					Else
+						'注音, 拼音
+						listKeyStrokes.Add(reader.GetString(0))
+					End If
+				Loop
+			End If
+		Catch
+			Return "對應碼資料來源異常. "
+		Finally
+			conn.Close()
+		End Try
 
 		If cmcType <> CharMapCodeType.ChangJie Then
 			For Each keyStroke As String In listKeyStrokes

@@ -45,11 +45,12 @@ Public Class IQHDT_API
 
     ' bool 	IQHDT_LoadTBL(int Handle, char* TblFName);
     ' 若執行成功，傳回 true，失敗傳回 false
+    ' The native bool is one byte, so only that byte is read.
     <DllImport("IQHDT_DLL.dll", _
     CallingConvention:=CallingConvention.Cdecl, _
     EntryPoint:="IQHDT_LoadTBL", _
     CharSet:=CharSet.Unicode, SetLastError:=True)> _
-    Public Shared Function IQHDT_LoadTBL(ByVal Handle As Integer, ByVal TblFName As String) As Boolean
+    Public Shared Function IQHDT_LoadTBL(ByVal Handle As Integer, ByVal TblFName As String) As <MarshalAs(UnmanagedType.I1)> Boolean
     End Function
 
     ''' <summary>
@@ -199,7 +200,11 @@ Public Class IQHDT_API
         If m_Handle <= 0 Then
             Return False
         End If
-        Return IQHDT_LoadTBL(m_Handle, TblFName)
+        Try
+            Return IQHDT_LoadTBL(m_Handle, TblFName)
+        Finally
+            GC.KeepAlive(Me)
+        End Try
     End Function
 
     ''' <summary>
@@ -208,19 +213,24 @@ Public Class IQHDT_API
     ''' </summary>
     Public Sub SetCmpIDToHPin()
         IQHDT_SetCmpIDToHPin(m_Handle)
+        GC.KeepAlive(Me)
     End Sub
 
     Public Sub SetCmpIDToTPin()
         IQHDT_SetCmpIDToTPin(m_Handle)
+        GC.KeepAlive(Me)
     End Sub
 
     Public Sub SetCmpIDToZYin()
         IQHDT_SetCmpIDToZYin(m_Handle)
+        GC.KeepAlive(Me)
     End Sub
 
     ''' <summary>
     ''' Calls the IntPtr variant and copies the text. A String return type would make the marshaller
     ''' release the returned buffer with CoTaskMemFree.
+    ''' GC.KeepAlive keeps this object, and so its handle, from being finalized before the text is
+    ''' read.
     ''' </summary>
     Public Function ToHPin(ByVal Keyin As String, ByVal WithTone As Boolean) As String
         If m_Handle <= 0 Then
@@ -228,7 +238,11 @@ Public Class IQHDT_API
         End If
 
         Dim ptr As IntPtr = IQHDT_ToHPinPtr(m_Handle, Keyin, WithTone)
-        Return Marshal.PtrToStringUni(ptr)
+        Try
+            Return Marshal.PtrToStringUni(ptr)
+        Finally
+            GC.KeepAlive(Me)
+        End Try
     End Function
 
     Public Function ToTPin(ByVal Keyin As String, ByVal WithTone As Boolean) As String
@@ -237,7 +251,11 @@ Public Class IQHDT_API
         End If
 
         Dim ptr As IntPtr = IQHDT_ToTPinPtr(m_Handle, Keyin, WithTone)
-        Return Marshal.PtrToStringUni(ptr)
+        Try
+            Return Marshal.PtrToStringUni(ptr)
+        Finally
+            GC.KeepAlive(Me)
+        End Try
     End Function
 
     Public Function ToTWin(ByVal Keyin As String, ByVal WithTone As Boolean) As String
@@ -246,7 +264,11 @@ Public Class IQHDT_API
         End If
 
         Dim ptr As IntPtr = IQHDT_ToTWinPtr(m_Handle, Keyin, WithTone)
-        Return Marshal.PtrToStringUni(ptr)
+        Try
+            Return Marshal.PtrToStringUni(ptr)
+        Finally
+            GC.KeepAlive(Me)
+        End Try
     End Function
 
     Public Function ToWJay(ByVal Keyin As String, ByVal WithTone As Boolean) As String
@@ -255,7 +277,11 @@ Public Class IQHDT_API
         End If
 
         Dim ptr As IntPtr = IQHDT_ToWJayPtr(m_Handle, Keyin, WithTone)
-        Return Marshal.PtrToStringUni(ptr)
+        Try
+            Return Marshal.PtrToStringUni(ptr)
+        Finally
+            GC.KeepAlive(Me)
+        End Try
     End Function
 
     Public Function ToYLun(ByVal Keyin As String, ByVal WithTone As Boolean) As String
@@ -264,7 +290,11 @@ Public Class IQHDT_API
         End If
 
         Dim ptr As IntPtr = IQHDT_ToYLunPtr(m_Handle, Keyin, WithTone)
-        Return Marshal.PtrToStringUni(ptr)
+        Try
+            Return Marshal.PtrToStringUni(ptr)
+        Finally
+            GC.KeepAlive(Me)
+        End Try
     End Function
 
     Public Function ToHFak(ByVal Keyin As String, ByVal WithTone As Boolean) As String
@@ -273,7 +303,11 @@ Public Class IQHDT_API
         End If
 
         Dim ptr As IntPtr = IQHDT_ToHFakPtr(m_Handle, Keyin, WithTone)
-        Return Marshal.PtrToStringUni(ptr)
+        Try
+            Return Marshal.PtrToStringUni(ptr)
+        Finally
+            GC.KeepAlive(Me)
+        End Try
     End Function
 
     Public Function ToTFak(ByVal Keyin As String, ByVal WithTone As Boolean) As String
@@ -282,7 +316,11 @@ Public Class IQHDT_API
         End If
 
         Dim ptr As IntPtr = IQHDT_ToTFakPtr(m_Handle, Keyin, WithTone)
-        Return Marshal.PtrToStringUni(ptr)
+        Try
+            Return Marshal.PtrToStringUni(ptr)
+        Finally
+            GC.KeepAlive(Me)
+        End Try
     End Function
 
     Public Function ToUFak(ByVal Keyin As String, ByVal WithTone As Boolean) As String
@@ -291,7 +329,11 @@ Public Class IQHDT_API
         End If
 
         Dim ptr As IntPtr = IQHDT_ToUFakPtr(m_Handle, Keyin, WithTone)
-        Return Marshal.PtrToStringUni(ptr)
+        Try
+            Return Marshal.PtrToStringUni(ptr)
+        Finally
+            GC.KeepAlive(Me)
+        End Try
     End Function
 
     Public Function ToZYin(ByVal Keyin As String, ByVal WithTone As Boolean) As String
@@ -300,7 +342,11 @@ Public Class IQHDT_API
         End If
 
         Dim ptr As IntPtr = IQHDT_ToZYinPtr(m_Handle, Keyin, WithTone)
-        Return Marshal.PtrToStringUni(ptr)
+        Try
+            Return Marshal.PtrToStringUni(ptr)
+        Finally
+            GC.KeepAlive(Me)
+        End Try
     End Function
 
 #Region "以下傳回 IntPtr 為 wchar_t* 之函數"

@@ -173,11 +173,12 @@ Public Class RegisterInfo
             If regkey Is Nothing Then
                 ' Creating a key under LocalMachine needs write access. Failure is logged and ""
                 ' is returned.
-                rootkey.CreateSubKey("SOFTWARE\SelreLix\Going9")
+                rootkey.CreateSubKey("SOFTWARE\SelreLix\Going9").Close()
                 regkey = rootkey.OpenSubKey("SOFTWARE\SelreLix\Going9")
             End If
 
             buildDate = regkey.GetValue("BuildDate", "20188102.2018").ToString()
+            regkey.Close()
 
         Catch ex As Exception
             ErrorLogController.WriteToHiddenSysErrLog("Go9.GetBuildDate", ex)

@@ -2,6 +2,7 @@
  * It is not the engine: it gives back the Zhuyin symbols it is handed, or spells each Zhuyin
  * syllable as a whole in Hanyu or Tongyong pinyin, tones as digits. Only the calls that
  * CharToMapCode makes are here. Strings are UTF-16, as CharSet.Unicode passes them. */
+#include <stdbool.h>
 #include <stdio.h>
 #include <stdint.h>
 #include <string.h>
@@ -55,7 +56,7 @@ void IQHDT_CloseHdl(int handle)
 }
 
 /* True when the table file opens; a backslash in the path is a folder separator. */
-int IQHDT_LoadTBL(int handle, const uint16_t *tblFName)
+bool IQHDT_LoadTBL(int handle, const uint16_t *tblFName)
 {
     char path[1024];
     size_t n = 0;
