@@ -51,7 +51,7 @@ namespace FenviVex
         /// </summary>
         public Delegate Invoke(string APIName, Type t)
         {
-            Object obj = null;
+            Delegate obj = null;
             try
             {
                 IntPtr api = GetProcAddress(hLib, APIName);
@@ -60,7 +60,7 @@ namespace FenviVex
             catch (Exception)
             {
             }
-            return (Delegate)obj;
+            return obj;
 
         }
         #region IDisposable

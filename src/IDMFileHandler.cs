@@ -137,14 +137,13 @@ namespace FenviVex
             // This changes the given list in place and returns it. XOR is its own inverse, so one
             // routine both scrambles and restores. Only bytes 8 to 8 + dataLength - 1 change, and
             // fewer data bytes than dataLength gives an empty result.
-            List<Byte> tempDDF = source;
-            if (tempDDF.Count <= 8)
+            if (source.Count <= 8)
             {
                 return new List<Byte>();
             }
-            int dataHeader = BitConverter.ToInt32(tempDDF.GetRange(0, 4).ToArray(), 0);
-            int dataLength = BitConverter.ToInt32(tempDDF.GetRange(4, 4).ToArray(), 0);
-            if ((tempDDF.Count - 8) < dataLength)
+            int dataHeader = BitConverter.ToInt32(source.GetRange(0, 4).ToArray(), 0);
+            int dataLength = BitConverter.ToInt32(source.GetRange(4, 4).ToArray(), 0);
+            if ((source.Count - 8) < dataLength)
             {
                 return new List<byte>();
             }
@@ -154,9 +153,9 @@ namespace FenviVex
                 // 0x1012C gives 0x2C ^ 0x01 = 0x2D; below 65536 the key is just i & 0xFF.
                 char cLowVal = Convert.ToChar(LoWord(index) & 0xFF);
                 char cHighVal = Convert.ToChar(HiWord(index) & 0xFF);
-                tempDDF[Target] = Convert.ToByte(tempDDF[Target] ^ cLowVal ^ cHighVal);
+                source[Target] = Convert.ToByte(source[Target] ^ cLowVal ^ cHighVal);
             }
-            return tempDDF;
+            return source;
         }
         /// <summary>
         /// return dwValue's low 16 bit.

@@ -692,7 +692,7 @@ namespace FenviVex
             StatusItem status;
             foreach (String item in items)
             {
-                status = (StatusItem)(uint)int.Parse(item);
+                status = (StatusItem)int.Parse(item);
                 list.Add(status);
             }
             return list;
