@@ -105,10 +105,8 @@ Public Class CharToMapCode
 			' below.
 			Case CharMapCodeType.PinYin_Han,CharMapCodeType.PinYin_Ton,CharMapCodeType.Zhuyin
 				cmd.CommandText = "SELECT key FROM bpmf_punctuation WHERE ord != -1 AND value = @value"
-				Exit Select
 			Case CharMapCodeType.ChangJie
 				cmd.CommandText = "SELECT key FROM cj WHERE ord != -1 AND value = @value"
-				Exit Select
 		End Select
 		cmd.Parameters.AddWithValue("@value", word)
 
@@ -147,13 +145,10 @@ Public Class CharToMapCode
 			Select Case cmcType
 				Case CharMapCodeType.Zhuyin
 					strPhonic = m_hdtAPI.ToZYin(phonic, True)
-					Exit Select
 				Case CharMapCodeType.PinYin_Ton
 					strPhonic = m_hdtAPI.ToTPin(phonic, True)
-					Exit Select
 				Case CharMapCodeType.PinYin_Han
 					strPhonic = m_hdtAPI.ToHPin(phonic, True)
-					Exit Select
 			End Select
 			If sb.ToString().IndexOf(strPhonic) < 0 Then
 				sb.Append(strPhonic)
