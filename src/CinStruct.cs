@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Data.SQLite;
-using Exception = System.Exception;
-using String = System.String;
 
 namespace FenviVex
 {
