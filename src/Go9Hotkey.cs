@@ -183,7 +183,7 @@ namespace FenviVex
             string hotKeyModifiers = "06C00000";
             string hotVirtualKey = "30000000"; // 字面顯示為0x00000030
             bool blHotKeySettinged = false;
-            bool blShit0Settinged = false;
+            bool blShift0Settinged = false;
             bool blIME_going9_Installed = false;
 
             try
@@ -223,9 +223,9 @@ namespace FenviVex
                                         strReadValue = GetRegistryKeyBinaryValue(key, "Virtual Key");
                                         if (strReadValue.Trim().ToUpperInvariant().Equals(hotVirtualKey)) //0x00000030
                                         {
-                                            if (blShit0Settinged == false)
+                                            if (blShift0Settinged == false)
                                             {
-                                                blShit0Settinged = true;
+                                                blShift0Settinged = true;
                                                 key.SetValue("Target IME", imeKLBackward, RegistryValueKind.Binary);
                                                 LoadKeyboardLayout(imeKL, KLF_ACTIVATE);
                                                 blHotKeySettinged = true;
@@ -246,7 +246,7 @@ namespace FenviVex
                                 }
                             }
                         }
-                        if (blShit0Settinged == false)
+                        if (blShift0Settinged == false)
                         {
                             // The ID is hex. Example: last ID "00000109" gives 0x109 + 1 and the
                             // name "0000010A"; the fixed "00000" prefix only yields eight
@@ -357,7 +357,7 @@ namespace FenviVex
             string hotKeyModifiers = "06C00000";
             string hotVirtualKey = "30000000"; // 字面顯示為0x00000030
             bool blHotKeySettinged = false;
-            bool blShit0Settinged = false;
+            bool blShift0Settinged = false;
             bool blIME_going9_Installed = false;
 
             try
@@ -391,9 +391,9 @@ namespace FenviVex
                                         strReadValue = GetRegistryKeyBinaryValue(key, "Virtual Key");
                                         if (strReadValue.Trim().ToUpperInvariant().Equals(hotVirtualKey)) //0x00000030
                                         {
-                                            if (blShit0Settinged == false)
+                                            if (blShift0Settinged == false)
                                             {
-                                                blShit0Settinged = true;
+                                                blShift0Settinged = true;
                                                 key.SetValue("Target IME", imeKLBackward, RegistryValueKind.Binary);
                                                 LoadKeyboardLayout(imeKL, KLF_ACTIVATE);
                                                 blHotKeySettinged = true;
@@ -409,7 +409,7 @@ namespace FenviVex
                                 }
                             }//if註冊碼第6碼為1
                         }//foreach reg.GetSubKeyNames()
-                        if (blShit0Settinged == false)
+                        if (blShift0Settinged == false)
                         {
                             KeyID = "00000" + System.Convert.ToString(System.Convert.ToInt32(KeyID, 16) + 1, 16).ToUpperInvariant();
                             reg.CreateSubKey(KeyID).Close();
@@ -420,7 +420,7 @@ namespace FenviVex
                             LoadKeyboardLayout(imeKL, KLF_ACTIVATE);
                             key.Close();
                             blHotKeySettinged = true;
-                        }//if blShit0Settinged
+                        }//if blShift0Settinged
                     }//if reg !=null
                 }
             }
